@@ -37,7 +37,7 @@ Public Class Service1
     ''' </summary>
     Private Sub Timer0_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer0.Elapsed
 
-        For i As Int32 = 0 To 3
+        For i As Int32 = 0 To 9
             Pull(i) = New Spisok()
         Next
 
