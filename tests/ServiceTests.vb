@@ -93,7 +93,7 @@ Public Class ServiceTests
         Assert.Empty(LogLines())
         Assert.Contains("Shift=1", State("11"))
         Assert.Equal({"", "d", "22:00"}, {f.StringGetFn("11", "Absent"), f.GetString("Global", "Absent", "d"), f.StringGetFn("11", "shiftclosetime")})
-        Assert.Equal({0, 0}, {f.IntegerGetFn("11", "shiftclosetime"), f.IntegerGetFn("del", "On")})
+        Assert.Equal({"0", "del"}, {f.IntegerGetFn("11", "shiftclosetime").ToString, f.NameFn(2)})
         Assert.Equal({2, 0}, {f.IndexMaxFn, f.IntegerGetFn("77", "Pull")})
     End Sub
 

@@ -56,6 +56,13 @@ Public Class Prro
         Return Parameters.Attribute(Name).Value
     End Function
 
+    Private Function Take(ByVal Fn As String, ByVal Found As Dictionary(Of String, String)) As Boolean
+        Reg = Found
+        StatusFN = Fn
+        Status(Fn, 0, "Register taken")
+        Return True
+    End Function
+
     ''' <summary>
     ''' Takes the register named by the FN of the Parameters element, through the server.
     ''' </summary>
@@ -70,10 +77,7 @@ Public Class Prro
             Status(Fn, 2, "No connection with the fiscal server")
             Return False
         End If
-        Reg = Found
-        StatusFN = Fn
-        Status(Fn, 0, "Register taken")
-        Return True
+        Return Take(Fn, Found)
     End Function
 
     ''' <summary>
@@ -85,10 +89,7 @@ Public Class Prro
             Status(Fn, 1, "Register not found")
             Return False
         End If
-        Reg = Found
-        StatusFN = Fn
-        Status(Fn, 0, "Register taken")
-        Return True
+        Return Take(Fn, Found)
     End Function
 
     Public Sub ReportZ(ByVal Xml As String)
