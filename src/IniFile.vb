@@ -46,9 +46,9 @@ Class IniFile
     End Function
 
     Friend Function IntegerGetFn(ByVal Fn As String, ByVal eKey As String) As Integer
-        Dim Rez As Integer = 0
-        If Integer.TryParse(StringGetFn(Fn, eKey), Rez) Then Return Rez
-        Return 0
+        Dim Rez As Integer
+        Integer.TryParse(StringGetFn(Fn, eKey), Rez)
+        Return Rez
     End Function
 
     Friend ReadOnly Property IndexMaxFn As Integer
