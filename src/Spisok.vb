@@ -167,7 +167,7 @@ Class Spisok
         If Fn.Trim = "" Then Return False
         SpC += 1
         ReDim Preserve Sp(6, SpC)
-        Sp(0, SpC) = Fn
+        Sp(0, SpC) = Fn.Trim
         Sp(1, SpC) = FnTIN
         Sp(2, SpC) = "0"
         Sp(3, SpC) = FnP

@@ -65,6 +65,8 @@ Public Class ServiceTests
         Assert.Equal("66", Pull(5)(1))
         Dim r As rFN = Pull(1).PathFn("55")
         Assert.Equal({"155", Path.GetTempPath(), "10", "50"}, {r.TIN, r.PathBase, r.MinNumber, r.MaxNumber})
+        Pull(1).AddFn(" 77 ", "177", "", "", "")
+        Assert.Equal("177", Pull(1).PathFn(" 77 ").TIN)
     End Sub
 
     <Fact>
