@@ -146,7 +146,7 @@ Class Spisok
     ''' <summary>
     ''' Resetting to "0" makes every register's next offline check count as the first of the day.
     ''' </summary>
-    Friend Function DayFnZerо() As Boolean
+    Friend Function DayFnZero() As Boolean
         For n As Integer = 1 To SpC
             Sp(2, n) = "0"
         Next
