@@ -435,10 +435,8 @@ Public Class Service1
         With f
             For iq As Integer = 1 To .IndexMaxFn
 
-                Dim iqq As Integer = .IndexMaxFn - iq
-
                 If .NameFn(iq).Trim.ToLower = "del" Then Continue For
-                If .NameFn(iq).Trim.ToLower = "" Then Continue For
+                If .NameFn(iq).Trim = "" Then Continue For
 
 
                 fn = .NameFn(iq)
