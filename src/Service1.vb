@@ -411,9 +411,9 @@ Public Class Service1
             Dim closeTime As String = f.StringGetFn(eFn, "shiftclosetime")
             ' Converting to Integer rounds, so 22:00:40 gives 1320.67 -> 1321, which is past 1320,
             ' while 22:00:20 gives 1320, which is not.
-            Dim timeNow As String = CType(DateTime.Now.TimeOfDay.TotalMinutes, Integer).ToString
+            Dim timeNow As Integer = CInt(DateTime.Now.TimeOfDay.TotalMinutes)
 
-            If IsNumeric(closeTime) AndAlso CInt(timeNow) > CInt(closeTime) Then
+            If IsNumeric(closeTime) AndAlso timeNow > CInt(closeTime) Then
                 ' Recorded here, so later ticks on the same day return False.
                 Pull(ePullN).ShiftDayFn(eFn, True)
                 CloseShift = True
